@@ -183,10 +183,10 @@ Public Class PMEvent
 			.EventSenderId2 = CType(dr("EventSenderId2") & "", String)
 			.EventId = CType(dr("EventId"), String)
 			' A null WFId becomes Guid.Empty, and below a null IsInCriticalSection becomes
-			' CriticalSections.None.
+			' CriticalSections.NonCriticalSection.
 			.WFId = If(IsDBNull(dr("WFId")), Guid.Empty, dr("WFId"))
                .StatusNum = CType(dr("StatusNum"), WorkflowStates)
-			.IsInCriticalSection = If(IsDBNull(dr("IsInCriticalSection")), CriticalSections.None, dr("IsInCriticalSection"))
+			.IsInCriticalSection = If(IsDBNull(dr("IsInCriticalSection")), CriticalSections.NonCriticalSection, dr("IsInCriticalSection"))
 			' The column is named "Params", while the property is Param.
 			.Param = CType(dr("Params") & "", String)
 			.ParamType = CType(dr("ParamType") & "", String)
