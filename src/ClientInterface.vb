@@ -161,6 +161,7 @@ Public Class PMTask
         Return New PMTask With {.ID = CType(dr("ID"), Integer), _
                                .RKVId = dr("RKV_ID").ToString(), _
                                 .Range = dr("Range").ToString(), _
+                                .Task = dr("Task").ToString(), _
                                 .Value = dr("Value").ToString(), _
                                 .ValueXML = dr("ValueXML").ToString(), _
                                 .UID = If(IsDBNull(dr("UID")), CType(Nothing, Integer?), dr("UID")), _

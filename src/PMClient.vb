@@ -536,13 +536,13 @@ Public Class PMClient
             PL.Add(ds.GetNewParameter("@valuexml", Task.ValueXML))
         End If
         If Task.UID.HasValue Then
-            PL.Add(ds.GetNewParameter("@value", Task.UID.Value))
+            PL.Add(ds.GetNewParameter("@uid", Task.UID.Value))
         End If
         If Task.PNR <> String.Empty Then
-            PL.Add(ds.GetNewParameter("@value", Task.PNR))
+            PL.Add(ds.GetNewParameter("@pnr", Task.PNR))
         End If
         If Task.PNRSub <> String.Empty Then
-            PL.Add(ds.GetNewParameter("@value", Task.PNRSub))
+            PL.Add(ds.GetNewParameter("@pnrsub", Task.PNRSub))
         End If
 
         Dim ID As Integer? = TaskExists(ds, Task.RKVId, Task.Range, Task.Task)
@@ -550,7 +550,7 @@ Public Class PMClient
         If ID.HasValue Then
             Sql = "UPDATE T_PM_TASK SET CHDAT=@chdat,CHUID=@chuid,"
             For Each p As DbParameter In PL
-                Sql &= p.ParameterName & "=@" & p.ParameterName.ToLower.Replace("@", "") & ","
+                Sql &= p.ParameterName.Replace("@", "") & "=@" & p.ParameterName.ToLower.Replace("@", "") & ","
             Next
             Sql = Sql.TrimEnd(",")
             Sql &= " WHERE ID=" & ID.Value
@@ -558,8 +558,8 @@ Public Class PMClient
             Sql = "INSERT INTO T_PM_TASK (RANGE,RKV_ID,TASK,CRDAT,CRUID,CHDAT,CHUID,"
             Dim pp As String = " VALUES (@range,@rkv_id,@task,@crdat,@cruid,@chdat,@chuid,"
             For Each p As DbParameter In PL
-                Sql &= p.ParameterName & ","
-                pp &= p.ParameterName.ToLower.Replace("@", "") & ","
+                Sql &= p.ParameterName.Replace("@", "") & ","
+                pp &= "@" & p.ParameterName.ToLower.Replace("@", "") & ","
             Next
             Sql = Sql.TrimEnd(",")
             pp = pp.TrimEnd(",")
