@@ -14,7 +14,7 @@ pg_lsclusters -h | grep -q "^$ver main " || pg_createcluster "$ver" main
 pg_ctlcluster "$ver" main status >/dev/null 2>&1 || pg_ctlcluster "$ver" main start
 psql_as_postgres() { su postgres -c "psql -X -q -v ON_ERROR_STOP=1 $*"; }
 psql_as_postgres "-c \"ALTER USER postgres PASSWORD 'postgres'\""
-psql_as_postgres "-c 'DROP DATABASE IF EXISTS $db WITH (FORCE)'" 
+psql_as_postgres "-c 'DROP DATABASE IF EXISTS $db WITH (FORCE)'"
 psql_as_postgres "-c 'CREATE DATABASE $db'"
 cat "$here/standin.sql" "$here/../src/Schema.sql" | psql_as_postgres "-d $db"
 echo "database $db ready"
