@@ -339,8 +339,8 @@ Public Class ServerInterfaceDBLayer
 
     Private Shared Function GetNextDate(dr As DataRow) As String
         Dim NextDate As String = ""
-        ' Both Intervall and a non-empty IntervallTyp are needed. Otherwise the result is
-        ' empty.
+        ' Both Intervall and a non-empty IntervallTyp are needed, and a past start must move
+        ' forward by them. Otherwise the result is empty.
         If Not IsDBNull(dr("Intervall")) AndAlso _
             Not IsDBNull(dr("IntervallTyp")) AndAlso _
             dr("IntervallTyp") <> String.Empty Then
@@ -359,6 +359,7 @@ Public Class ServerInterfaceDBLayer
 
             'Kein Plan gefunden -- nächsten Plan bestimmen
             Do While NextDateDT < jetzt
+                Dim previousDT As Date = NextDateDT
                 ' Unit names are matched case-insensitively.
                 Select Case intervallTyp.ToLower()
                     Case "sekunden"
@@ -379,6 +380,8 @@ Public Class ServerInterfaceDBLayer
                     Case "jahre"
                         NextDateDT = NextDateDT.AddYears(value)
                 End Select
+                ' An unknown unit or an Intervall of 0 or less does not move the date forward.
+                If NextDateDT <= previousDT Then Return String.Empty
             Loop
             NextDate = TORTERIO.BLL.FMCommon.ToX14Date(NextDateDT)
         End If

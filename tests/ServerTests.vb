@@ -33,10 +33,11 @@ Public Class ServerTests
         Dim firstDate As String = FMCommon.ToX14Date(Now.AddDays(-3).AddHours(1))
         TestDb.Rows(ds, "INSERT INTO T_PM_SCHEDULE (Bereich,SubBereich,Intervall,IntervallTyp,FirstDate) VALUES (@p0,'Daily',1,'Tage',@p1)", area, firstDate)
         TestDb.Rows(ds, "INSERT INTO T_PM_SCHEDULE (Bereich,SubBereich) VALUES (@p0,'NoInterval')", area)
+        TestDb.Rows(ds, "INSERT INTO T_PM_SCHEDULE (Bereich,SubBereich,Intervall,IntervallTyp,FirstDate) VALUES (@p0,'UnknownUnit',1,'Fortnights',@p1)", area, firstDate)
         Dim mine = Function() ServerInterfaceDBLayer.GetActiveSchedules(ds).AsEnumerable().Where(Function(r) r("Bereich").ToString = area).ToList()
-        Assert.Equal(2, mine().Count)
+        Assert.Equal(3, mine().Count)
         For Each schedule As DataRow In mine()
-            ServerInterfaceDBLayer.SetNextDate(ds, schedule)
+            Assert.True(Task.Run(Sub() ServerInterfaceDBLayer.SetNextDate(ds, schedule)).Wait(10000))
         Next
         Dim daily As DataRow = mine().Single()
         Dim nextDate As Date = FMCommon.FromX14Date(daily("NextDate"))
