@@ -222,6 +222,7 @@ Public Class PMEvent
 	End Sub
 
 #Region "INotifyPropertyChanged Members"
+	<NonSerialized()>
 	Public Event PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs) Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
 	Private Sub OnPropertyChanged(ByVal propertyName As String)

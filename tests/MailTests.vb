@@ -64,6 +64,12 @@ Public Class MailTests
         Assert.Equal("Started", entry.LastState)
         Assert.Equal(entry.Events.First.CHDat, entry.LastEvent.Value)
         Dim ev As PMEvent = entry.Events.First
+        AddHandler ev.PropertyChanged, Sub(sender, e) Return
+        Dim copy As New IO.MemoryStream
+        Dim serializer As New System.Runtime.Serialization.DataContractSerializer(GetType(PMEvent))
+        serializer.WriteObject(copy, ev)
+        copy.Position = 0
+        Assert.Equal(newer, CType(serializer.ReadObject(copy), PMEvent).EventId)
         ev.LoadMails(ds)
         Dim mail As PMEmailEntry = ev.Mails.Single
         mail.LoadParams(ds)
