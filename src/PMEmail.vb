@@ -138,8 +138,8 @@ Public Class PMEMail
                                                 SMTPServer, _
                                                 CType(SMTPPort, Integer), _
                                                 SendMail)
-                    ' Keys are compared lower-cased. Only the ParamCollection loop adds to
-                    ' this list.
+                    ' Keys are compared lower-cased. Each name inserted is added to this list,
+                    ' so a name goes in only once.
                     Dim alreadyFilled As New List(Of String)
                     If TagData IsNot Nothing Then
                         For Each item As String In TagData.Keys
@@ -150,6 +150,7 @@ Public Class PMEMail
                             Try
                                 If Not alreadyFilled.Contains(item.ToLower) Then
                                     FMCommon.InsertMailParam(ds, NewMailId, item, TagData(item).Trim(",", " "))
+                                    alreadyFilled.Add(item.ToLower)
                                 End If
                             Catch ex As Exception
                                 Log.Error(ex.Message, ex)
@@ -193,10 +194,12 @@ Public Class PMEMail
 
                         If Not alreadyFilled.Contains("liegbez") Then
                             FMCommon.InsertMailParam(ds, NewMailId, "liegbez", LiegDaten)
+                            alreadyFilled.Add("liegbez")
                         End If
 
                         If Not alreadyFilled.Contains("objbez") Then
                             FMCommon.InsertMailParam(ds, NewMailId, "objbez", ObjektDaten)
+                            alreadyFilled.Add("objbez")
                         End If
                     End If
 
