@@ -8,7 +8,6 @@ Imports TORTERIO.XMLStructure
 Imports TORTERIO.PM.Runtime
 Imports System.Threading
 Imports System.Linq
-Imports TORTERIO.DAL
 
 
 Public Class PMClient
