@@ -168,9 +168,9 @@ Public Class PMTask
                                .PNR = dr("PNR").ToString(), _
                                .PNRSub = dr("PNRSub").ToString(), _
                                .CRDat = If(IsDBNull(dr("CRDAT")), CType(Nothing, Date?), dr("CRDAT")), _
-                               .CRUid = If(IsDBNull(dr("CRUid")), CInt(Nothing), dr("CRUid")), _
+                               .CRUid = If(IsDBNull(dr("CRUid")), 0, dr("CRUid")), _
                                .CHDat = If(IsDBNull(dr("CHDat")), CType(Nothing, Date?), dr("CHDat")), _
-                               .CHUid = If(IsDBNull(dr("CHUid")), CInt(Nothing), dr("CHUid"))}
+                               .CHUid = If(IsDBNull(dr("CHUid")), 0, dr("CHUid"))}
     End Function
 End Class
 

@@ -478,13 +478,11 @@ Public Class PMClient
     ''' Returns the ID of the first matching task, or Nothing when there is none.
     ''' </summary>
     Public Shared Function TaskExists(ByVal ds As TORTERIODataSource, ByVal RKVId As String, ByVal Range As String) As Integer?
-        Dim Res As Object = GetScalar(ds, "SELECT ID FROM T_PM_TASK WHERE RKV_ID=@rkvid AND Range=@range", ds.GetNewParameter("@rkvid", RKVId), ds.GetNewParameter("@range", Range))
-        Return Res
+        Return GetScalar(ds, "SELECT ID FROM T_PM_TASK WHERE RKV_ID=@rkvid AND Range=@range", ds.GetNewParameter("@rkvid", RKVId), ds.GetNewParameter("@range", Range))
     End Function
 
     Public Shared Function TaskExists(ByVal ds As TORTERIODataSource, ByVal RKVId As String, ByVal Range As String, ByVal Task As String) As Integer?
-        Dim Res As Object = GetScalar(ds, "SELECT ID FROM T_PM_TASK WHERE RKV_ID=@rkvid AND Range=@range AND TASK=@task", ds.GetNewParameter("@rkvid", RKVId), ds.GetNewParameter("@range", Range), ds.GetNewParameter("@task", Task))
-        Return Res
+        Return GetScalar(ds, "SELECT ID FROM T_PM_TASK WHERE RKV_ID=@rkvid AND Range=@range AND TASK=@task", ds.GetNewParameter("@rkvid", RKVId), ds.GetNewParameter("@range", Range), ds.GetNewParameter("@task", Task))
     End Function
     Public Shared Function GetTasks(ByVal ds As TORTERIODataSource, ByVal Range As String, ByVal Task As String) As DataTable
         Return ds.RunQuery("SELECT * FROM T_PM_TASK WHERE TASK=@task AND Range=@range", ds.GetNewParameter("@task", Task), ds.GetNewParameter("@range", Range))

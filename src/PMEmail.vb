@@ -61,7 +61,7 @@ Public Class PMEMail
                 Dim MailToArray As String() = EmailTo.Split(";".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
 
                 If MailToArray.Length > 0 Then
-                    EmailTo = Join(MailToArray.Select(Function(Email) Email).Distinct.ToArray, MailSeperator).TrimEnd(MailSeperator)
+                    EmailTo = Join(MailToArray.Distinct.ToArray, MailSeperator).TrimEnd(MailSeperator)
                 End If
             End If
 

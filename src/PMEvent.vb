@@ -180,7 +180,7 @@ Public Class PMEvent
 			.SubBereich = CType(dr("SubBereich"), String)
 			.EventSenderId = CType(dr("EventSenderId"), String)
 			' Concatenating with "" turns DBNull into an empty string in VB.
-			.EventSenderId2 = CType(dr("EventSenderId2") & "", String)
+			.EventSenderId2 = dr("EventSenderId2") & ""
 			.EventId = CType(dr("EventId"), String)
 			' A null WFId becomes Guid.Empty, and below a null IsInCriticalSection becomes
 			' CriticalSections.NonCriticalSection.
@@ -188,8 +188,8 @@ Public Class PMEvent
                .StatusNum = CType(dr("StatusNum"), WorkflowStates)
 			.IsInCriticalSection = If(IsDBNull(dr("IsInCriticalSection")), CriticalSections.NonCriticalSection, dr("IsInCriticalSection"))
 			' The column is named "Params", while the property is Param.
-			.Param = CType(dr("Params") & "", String)
-			.ParamType = CType(dr("ParamType") & "", String)
+			.Param = dr("Params") & ""
+			.ParamType = dr("ParamType") & ""
 			.CRDat = CType(dr("CRDat"), Date)
 			.CRUid = CType(dr("CRUid"), Integer)
 			.CHDat = CType(dr("CHDat"), Date)
