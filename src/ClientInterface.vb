@@ -265,13 +265,13 @@ Public Class ServerInterfaceDBLayer
         ' matches the call does nothing.
         If _dt.Rows.Count = 1 Then
             Dim dr As DataRow = _dt.Rows(0)
-            ' A null StatusNum counts as 10, which is Unhandled.
-            Dim oldWFState As WorkflowStates = CType(IIf(dr("StatusNum") Is DBNull.Value, 10, dr("StatusNum")), WorkflowStates)
+            ' A null StatusNum counts as Unhandled.
+            Dim oldWFState As WorkflowStates = CType(IIf(dr("StatusNum") Is DBNull.Value, WorkflowStates.Unhandled, dr("StatusNum")), WorkflowStates)
             ' Nothing here is 0, which no WorkflowStates member uses, so 0 means keep the old
             ' state.
             Dim newWFState As WorkflowStates = CType(IIf(NewWorkflowState = Nothing, oldWFState, NewWorkflowState), WorkflowStates)
-            ' A null IsInCriticalSection counts as 0, which is NonCriticalSection.
-            Dim oldCriticalSection As CriticalSections = CType(IIf(dr("IsInCriticalSection") Is DBNull.Value, 0, dr("IsInCriticalSection")), CriticalSections)
+            ' A null IsInCriticalSection counts as NonCriticalSection.
+            Dim oldCriticalSection As CriticalSections = CType(IIf(dr("IsInCriticalSection") Is DBNull.Value, CriticalSections.NonCriticalSection, dr("IsInCriticalSection")), CriticalSections)
             ' A zero argument keeps the stored section.
             Dim newCritSection As CriticalSections = CType(IIf(NewCriticalSection = Nothing, oldCriticalSection, NewCriticalSection), CriticalSections)
             ' A history row is inserted only when the state or the section actually changes.
